@@ -55,8 +55,8 @@ Public Class ClsServiceCheck
     Private Const SERVICE_ERROR_NORMAL As Integer = &H1
     'Declares
     Public Declare Auto Function OpenSCManager Lib "advapi32.dll" ( _
-                ByVal sMachName As String, _
-                ByVal sDbName As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sMachName As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sDbName As String, _
                 ByVal iAccess As Integer _
                 ) As Integer
     Public Declare Auto Function CloseServiceHandle Lib "advapi32.dll" ( _
@@ -64,22 +64,22 @@ Public Class ClsServiceCheck
                 ) As Integer
     Public Declare Auto Function CreateService Lib "advapi32.dll" ( _
                 ByVal hSCM As Integer, _
-                ByVal sName As String, _
-                ByVal sDisplay As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sName As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sDisplay As String, _
                 ByVal iAccess As Integer, _
                 ByVal iSvcType As Integer, _
                 ByVal iStartType As Integer, _
                 ByVal iError As Integer, _
-                ByVal sPath As String, _
-                ByVal sGroup As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sPath As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sGroup As String, _
                 ByVal iTag As Integer, _
-                ByVal sDepends As String, _
-                ByVal sUser As String, _
-                ByVal sPass As String _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sDepends As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sUser As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal sPass As String _
                 ) As Integer
     Public Declare Auto Function OpenService Lib "advapi32.dll" ( _
                 ByVal hSCManager As Integer, _
-                ByVal lpServiceName As String, _
+                <MarshalAs(UnmanagedType.LPTStr)> ByVal lpServiceName As String, _
                 ByVal dwDesiredAccess As Integer _
                 ) As Integer
     Public Declare Auto Function DeleteService Lib "advapi32.dll" ( _
