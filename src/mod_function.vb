@@ -23,17 +23,6 @@ Module mod_function
     Public gl_bPasswordLock As String = False
     Public gl_iEventlogRate As Integer = 9
 
-    Enum EventPriority ' LogEventPriority
-        Events0Main
-        Events1Middle
-        Events2Scan
-        Events3Redundance
-        ''' <summary>
-        ''' Members 0 to 3 are numbered implicitly, and 9 equals the default gl_iEventlogRate.
-        ''' </summary>
-        Events9All = 9
-    End Enum
-
     Public Function OpenDocument(ByVal DocumentFile As String, Optional ByVal ProgramFile As String = "") As Boolean
         Try
             ' In a VB string comparison, "" equals Nothing, so the default opens the document with

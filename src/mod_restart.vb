@@ -88,7 +88,7 @@ Module mod_restart
             svcService.StartService(gl_sServiceName)
 300:
             ' After 30 s one more start is requested and the loop is left whatever the state.
-            Do While Not svcService.GetServiceState(gl_sServiceName) = ServiceController.ServiceState.Running
+            Do While Not svcService.GetServiceState(gl_sServiceName) = ServiceControllerStatus.Running
 310:
                 If dy_bTimerElapsed = True Then
                     svcService.StartService(gl_sServiceName)
