@@ -16,8 +16,15 @@ Public Class ServiceTable
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & Root & "-events")
     End Sub
 
+    ''' <summary>
+    ''' The folder of the machine, this one when none is given.
+    ''' </summary>
+    Private Function MachineFolder(ByVal sMachine As String) As String
+        Return Path.Combine(Root, If(sMachine, Environment.MachineName.ToLowerInvariant()))
+    End Function
+
     Public Sub Add(ByVal sName As String, ByVal iState As Integer, Optional ByVal sMachine As String = Nothing)
-        Dim sFolder As String = Path.Combine(Root, If(sMachine, Environment.MachineName.ToLowerInvariant()))
+        Dim sFolder As String = MachineFolder(sMachine)
         Directory.CreateDirectory(sFolder)
         File.WriteAllLines(Path.Combine(sFolder, sName), {iState.ToString, sName, "/bin/" & sName, "LocalSystem"})
     End Sub
@@ -26,7 +33,7 @@ Public Class ServiceTable
     ''' The lines of the service's file, Nothing when it isn't there.
     ''' </summary>
     Public Function Read(ByVal sName As String, Optional ByVal sMachine As String = Nothing) As String()
-        Dim sFile As String = Path.Combine(Root, If(sMachine, Environment.MachineName.ToLowerInvariant()), sName)
+        Dim sFile As String = Path.Combine(MachineFolder(sMachine), sName)
         Return If(File.Exists(sFile), File.ReadAllLines(sFile), Nothing)
     End Function
 
