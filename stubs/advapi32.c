@@ -17,6 +17,7 @@
 #define ERROR_INVALID_HANDLE 6
 #define ERROR_SERVICE_DOES_NOT_EXIST 1060
 #define ERROR_SERVICE_EXISTS 1073
+#define RPC_S_SERVER_UNAVAILABLE 1722
 #define SERVICE_STOPPED 1
 #define MAX_HANDLES 64
 
@@ -62,15 +63,20 @@ int OpenSCManager(const char *machine, const char *database, int access)
 {
     char host[256] = "", folder[PATH_MAX];
     const char *root = getenv("SCM_ROOT"), *tmp = getenv("TMPDIR");
+    struct stat st;
+    int remote;
     (void)database; (void)access;
     if (geteuid() != 0) return fail(ERROR_ACCESS_DENIED);
-    if (machine && *machine) snprintf(host, sizeof host, "%s", machine);
-    else gethostname(host, sizeof host - 1);
+    gethostname(host, sizeof host - 1);
+    /* Another machine is reachable when its folder exists. */
+    remote = machine && *machine && strcmp(machine, ".") && strcasecmp(machine, host);
+    if (remote) snprintf(host, sizeof host, "%s", machine);
     for (char *c = host; *c; c++) *c = tolower((unsigned char)*c);
     if (root && *root) snprintf(folder, PATH_MAX, "%s", root);
     else snprintf(folder, PATH_MAX, "%s/scm", tmp && *tmp ? tmp : "/tmp");
     mkdir(folder, 0777);
     snprintf(folder + strlen(folder), PATH_MAX - strlen(folder), "/%s", host);
+    if (remote && stat(folder, &st) != 0) return fail(RPC_S_SERVER_UNAVAILABLE);
     mkdir(folder, 0777);
     return new_handle(folder, NULL);
 }

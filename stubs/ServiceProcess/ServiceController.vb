@@ -47,19 +47,19 @@ Namespace System.ServiceProcess
         End Sub
 
         Public Sub Start()
-            Change(ServiceControllerStatus.Stopped, True, ServiceControllerStatus.Running)
+            Change(ServiceControllerStatus.Running, ServiceControllerStatus.Stopped)
         End Sub
 
         Public Sub [Stop]()
-            Change(ServiceControllerStatus.Stopped, False, ServiceControllerStatus.Stopped)
+            Change(ServiceControllerStatus.Stopped, ServiceControllerStatus.Running, ServiceControllerStatus.Paused)
         End Sub
 
         Public Sub Pause()
-            Change(ServiceControllerStatus.Running, True, ServiceControllerStatus.Paused)
+            Change(ServiceControllerStatus.Paused, ServiceControllerStatus.Running)
         End Sub
 
         Public Sub [Continue]()
-            Change(ServiceControllerStatus.Paused, True, ServiceControllerStatus.Running)
+            Change(ServiceControllerStatus.Running, ServiceControllerStatus.Paused)
         End Sub
 
         Public Shared Function GetServices() As ServiceController()
@@ -74,12 +74,13 @@ Namespace System.ServiceProcess
         End Function
 
         ''' <summary>
-        ''' Sets the new state when the current one is (bMustBe True) or is not (False) eState.
+        ''' Sets the new state when the current one is among those given; in any other state, a
+        ''' pending one among them, the service cannot accept the request.
         ''' </summary>
-        Private Sub Change(ByVal eState As ServiceControllerStatus, ByVal bMustBe As Boolean, ByVal eNew As ServiceControllerStatus)
+        Private Sub Change(ByVal eNew As ServiceControllerStatus, ByVal ParamArray aeFrom() As ServiceControllerStatus)
             Dim sFile As String = FindFile()
             Dim asLines() As String = File.ReadAllLines(sFile)
-            If (CInt(asLines(0)) = eState) <> bMustBe Then
+            If Not aeFrom.Contains(CType(CInt(asLines(0)), ServiceControllerStatus)) Then
                 Throw New InvalidOperationException("Cannot change service " & msName & " on computer '" & msMachine & "' from state " & CType(CInt(asLines(0)), ServiceControllerStatus).ToString & ".")
             End If
             asLines(0) = CInt(eNew).ToString
