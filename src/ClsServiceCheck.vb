@@ -5,9 +5,8 @@ Imports System.Threading
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Wraps service queries and control for the host given to the constructor. Status and control
-''' calls go to that host, while InstallService and UninstallService open the Service Control
-''' Manager with no machine name, which means the local machine.
+''' Wraps service queries, control, installation and removal for the host given to the
+''' constructor. Every call goes to that host.
 ''' </summary>
 Public Class ClsServiceCheck
     Private mvar_sHost As String                                                'lokal variable to hold HostName or IPadress
@@ -151,7 +150,7 @@ Public Class ClsServiceCheck
             Case ServiceControllerStatus.ContinuePending
                 GetStateText = "continue pending"
             Case ServiceControllerStatus.PausePending
-                GetStateText = ServiceControllerStatus.ContinuePending.ToString
+                GetStateText = "pause pending"
             Case Else
                 GetStateText = "error"
         End Select
@@ -185,7 +184,7 @@ Public Class ClsServiceCheck
 
     ''' <summary>
     ''' Blocks the calling thread, polling once a second. Returns True when the service is not
-    ''' installed or is already stopped, and False only on timeout.
+    ''' installed or is already stopped, and False on timeout or when the stop request fails.
     ''' </summary>
     Public Function StopService(ByVal ServiceName As String) As Boolean
         'try to stop a service immediate with 120 seconds timeout
@@ -199,12 +198,12 @@ Public Class ClsServiceCheck
 
         Try
             ServiceName = RealServiceName(ServiceName)
-            Dim sc As New ServiceController(ServiceName, mvar_sHost)
 
             If Not ServiceInstalled(ServiceName) Then
                 ' Service is not installed
                 Return True
             End If
+            Dim sc As New ServiceController(ServiceName, mvar_sHost)
 
             If sc.Status = ServiceControllerStatus.Stopped Then
                 ' Already stopped
@@ -237,7 +236,7 @@ Public Class ClsServiceCheck
             sbError.Append(ex.ToString()).AppendLine()
             clsLog.Eventlog(sbError, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
 
-            Return True
+            Return False
         End Try
     End Function
 
@@ -354,12 +353,13 @@ Public Class ClsServiceCheck
             End If
 
 
-            hSCManager = OpenSCManager(Nothing, Nothing, SC_MANAGER_ALL_ACCESS)
+            hSCManager = OpenSCManager(mvar_sHost, Nothing, SC_MANAGER_ALL_ACCESS)
 
             If (hSCManager = 0) Then
                 sbError.Append("InstallService: Unable to open Service Control Manager." & _
                                 "Error: " & GetLastError().ToString() & _
                                 vbCrLf & "Start Program as User with administrative Rights (Administrator User).").AppendLine()
+                clsLog.Eventlog(sbError, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                 Return False
             Else
                 ' The default binary path is a plain concatenation with no separator added. For
@@ -379,6 +379,7 @@ Public Class ClsServiceCheck
                 ' cleanup.
                 CloseServiceHandle(hSCManager)
                 sbError.Append("Unable to install service, could not create service handle. Error: " & GetLastError().ToString()).AppendLine()
+                clsLog.Eventlog(sbError, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                 Return False
             End If
 
@@ -416,13 +417,15 @@ Public Class ClsServiceCheck
             ' Can block for about two minutes inside StopService's polling loop.
             If Not StopService(ServiceName) Then
                 sbError.Append("UninstallService: Could not stop service. Error: " & GetLastError().ToString()).AppendLine()
+                clsLog.Eventlog(sbError, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                 Return False
             End If
 
-            hSCManager = OpenSCManager(Nothing, Nothing, SC_MANAGER_ALL_ACCESS)
+            hSCManager = OpenSCManager(mvar_sHost, Nothing, SC_MANAGER_ALL_ACCESS)
 
             If hSCManager = 0 Then
                 sbError.Append("UninstallService: Unable to open Service Control Manager. Error: " & GetLastError().ToString()).AppendLine()
+                clsLog.Eventlog(sbError, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                 Return False
             End If
 
@@ -431,6 +434,7 @@ Public Class ClsServiceCheck
             If hSvc = 0 Then
                 CloseServiceHandle(hSCManager)
                 sbError.Append("UninstallService: Unable to open service: " & GetLastError().ToString()).AppendLine()
+                clsLog.Eventlog(sbError, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                 Return False
             End If
 
@@ -439,6 +443,7 @@ Public Class ClsServiceCheck
                 CloseServiceHandle(hSvc)
                 CloseServiceHandle(hSCManager)
                 sbError.Append("UninstallService: Unable to delete service: " & GetLastError().ToString()).AppendLine()
+                clsLog.Eventlog(sbError, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                 Return False
             End If
 
@@ -455,14 +460,13 @@ Public Class ClsServiceCheck
     End Function
 
     ''' <summary>
-    ''' Compares names without regard to case against the service list of the local machine, since
-    ''' GetServices is called with no machine name.
+    ''' Compares names without regard to case against the service list of the host.
     ''' </summary>
     Public Function ServiceInstalled(ByVal ServiceName As String) As Boolean
         Dim sc() As ServiceController
         Dim scTemp As ServiceController
         ' get list of Windows services
-        sc = ServiceController.GetServices
+        sc = ServiceController.GetServices(mvar_sHost)
         ' try to find the service
         For Each scTemp In sc
             If String.Compare(scTemp.ServiceName, ServiceName, True) = 0 Then
@@ -483,7 +487,7 @@ Public Class ClsServiceCheck
         Dim sc() As ServiceController
         Dim scTemp As ServiceController
         ' get list of Windows services
-        sc = ServiceController.GetServices
+        sc = ServiceController.GetServices(mvar_sHost)
         ' try to find the service
         For Each scTemp In sc
             If String.Compare(scTemp.ServiceName, ServiceName, True) = 0 Then

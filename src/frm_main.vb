@@ -77,7 +77,7 @@ Public Class frm_main
 
     Private Sub cmd_installservice_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmd_installservice.Click
 
-        Dim objService As New ClsServiceCheck("")
+        Dim objService As New ClsServiceCheck(gl_sLocalPCName)
         Dim sUsername As String = Nothing
         Dim sPasswort As String = Nothing
 
@@ -169,7 +169,7 @@ Public Class frm_main
 
     Private Sub cmd_uninstallservice_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmd_uninstallservice.Click
 
-        Dim objService As New ClsServiceCheck("")
+        Dim objService As New ClsServiceCheck(gl_sLocalPCName)
 
         'Stop Service
         Do Until objService.StopService(gl_sServiceName) = True

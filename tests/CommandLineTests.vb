@@ -31,9 +31,11 @@ Public Class CommandLineTests
 
     <Fact>
     Public Sub Errors_ReachEventLog_UnderSourceThatServiceNameSelects()
-        ' Stopping a service that isn't there logs an error.
-        moTable.Run("/SERVICENAME:NoReportSvc", "/STOPSVC")
-        moTable.Run("/SERVICENAME:NoSQLSvc", "/STOPSVC")
+        ' Stopping a service that is still starting logs an error.
+        moTable.Add("ReportSvc", 2)
+        moTable.Add("SQLSvc", 2)
+        moTable.Run("/SERVICENAME:ReportSvc", "/STOPSVC")
+        moTable.Run("/SERVICENAME:SQLSvc", "/STOPSVC")
         Dim aoEvents() As EventLogEntry = moTable.Events()
         For Each sSource As String In {"AdvancedReportV2", "AdvancedSQLV2"}
             Assert.Contains(aoEvents, Function(o) o.Source = sSource AndAlso o.EntryType = EventLogEntryType.Error AndAlso o.Message.Contains("Could not Stop service"))
@@ -96,10 +98,16 @@ Public Class CommandLineTests
     Public Sub RemotePC_ActsOnThatMachineOnly_AnUnknownOneOnNone()
         moTable.Add("MySvc", 4)
         moTable.Add("MySvc", 4, "otherpc")
+        moTable.Add("OnlyThereSvc", 4, "otherpc")
         moTable.Run("/SERVICENAME:MySvc", "/STOPSVC", "/REMOTEPC:OtherPC")
-        Assert.Equal({4, 1}, {moTable.State("MySvc"), moTable.State("MySvc", "otherpc")})
+        moTable.Run("/SERVICENAME:onlytheresvc", "/STOPSVC", "/REMOTEPC:OtherPC")
+        Assert.Equal({4, 1, 1}, {moTable.State("MySvc"), moTable.State("MySvc", "otherpc"), moTable.State("OnlyThereSvc", "otherpc")})
         moTable.Run("/SERVICENAME:MySvc", "/STOPSVC", "/REMOTEPC:nowhere")
         Assert.Equal({4, 1}, {moTable.State("MySvc"), moTable.State("MySvc", "otherpc")})
         Assert.False(Directory.Exists(Path.Combine(moTable.Root, "nowhere")))
+        moTable.Run("/SERVICENAME:MySvc", "/UNINSTALL", "/REMOTEPC:OtherPC")
+        moTable.Run("/SERVICENAME:NewSvc", "/INSTALL", "/REMOTEPC:OtherPC")
+        Assert.Equal({True, False, False, True}, {moTable.Read("MySvc") IsNot Nothing, moTable.Read("MySvc", "otherpc") IsNot Nothing,
+                                                   moTable.Read("NewSvc") IsNot Nothing, moTable.Read("NewSvc", "otherpc") IsNot Nothing})
     End Sub
 End Class

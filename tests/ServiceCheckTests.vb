@@ -9,7 +9,7 @@ Public Class ServiceCheckTests
     <Fact>
     Public Sub StateTextAndColor_FollowStatusNumber_OthersAreErrors()
         Dim oCheck As New ClsServiceCheck(".")
-        Assert.Equal({"running", "ContinuePending", "error"}, {oCheck.GetStateText(4), oCheck.GetStateText(6), oCheck.GetStateText(-1)})
+        Assert.Equal({"running", "pause pending", "error"}, {oCheck.GetStateText(4), oCheck.GetStateText(6), oCheck.GetStateText(-1)})
         Assert.Equal({Color.Green, Color.LightSalmon, Color.DarkRed}, {oCheck.GetStateColor(4), oCheck.GetStateColor(6), oCheck.GetStateColor(-1)})
     End Sub
 
@@ -27,7 +27,12 @@ Public Class ServiceCheckTests
     End Sub
 
     <Fact>
-    Public Sub UninstallService_OfMissingService_ReturnsFalse()
-        Assert.False(New ClsServiceCheck(".").UninstallService("none"))
+    Public Sub UninstallService_OfMissingOrUnstoppableService_ReturnsFalse_KeepsIt()
+        ' A service that is still starting refuses the stop request.
+        moTable.Add("StartingSvc", 2)
+        Dim oCheck As New ClsServiceCheck(".")
+        Assert.False(oCheck.UninstallService("none"))
+        Assert.False(oCheck.UninstallService("StartingSvc"))
+        Assert.Equal(2, moTable.State("StartingSvc"))
     End Sub
 End Class
