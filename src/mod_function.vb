@@ -179,9 +179,10 @@ Ende:
             iErrNo = 120
             sIP = sHosts
             iErrNo = 140
-            ' The host name is resolved through DNS and only the first listed address is used. A
-            ' failed lookup throws and falls into the Catch block.
-            sIP = Dns.GetHostEntry(sIP).AddressList(0).ToString
+            ' The host name is resolved through DNS, an IP address is taken as it is, and the first
+            ' IPv4 address is used, else the first one. A failed lookup throws and falls into the
+            ' Catch block.
+            sIP = Dns.GetHostAddresses(sIP).OrderBy(Function(a) a.AddressFamily <> Sockets.AddressFamily.InterNetwork).First.ToString
             iErrNo = 160
             oServCollection = New ClsServiceCheck(sIP)
             iErrNo = 170

@@ -188,6 +188,8 @@ Module mod_main
 730:
                     If Not clsFU.CreatePath(sPathDesktop) = True Then
 740:
+                        sbLog.Append("Could not create folder: " & sPathDesktop).AppendLine()
+                        clsLog.Eventlog(sbLog, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                     End If
 750:
                 End If
@@ -206,6 +208,8 @@ Module mod_main
 810:
                     If Not clsFU.CreatePath(sPath) = True Then
 820:
+                        sbLog.Append("Could not create folder: " & sPath).AppendLine()
+                        clsLog.Eventlog(sbLog, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Error, True)
                     End If
 830:
                 End If

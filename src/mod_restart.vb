@@ -5,8 +5,8 @@ Imports System.Timers
 Module mod_restart
 
     ''' <summary>
-    ''' 20 s for the stop phase. fkt_RestartService sets 30 s for the start phase and does not set
-    ''' it back, so a later call in the same process waits 30 s before killing.
+    ''' 20 s for the stop phase and 30 s for the start phase; fkt_RestartService sets each before
+    ''' its phase.
     ''' </summary>
     Private WithEvents tm_restarttime As New Timers.Timer(20000)
 
@@ -35,6 +35,7 @@ Module mod_restart
             Dim svcService As New ClsServiceCheck(sHostName)
             clsLog.Eventlog(sbLog, cls_LogEvents.EventPriority.Events0Main, EventLogEntryType.Information, True)
 80:
+            tm_restarttime.Interval = 20000
             tm_restarttime.Enabled = True
 90:
             ' Once the timer has elapsed the flag stays True, so every further failed stop attempt
@@ -107,6 +108,8 @@ Module mod_restart
             Return 1
 
         Catch ex As Exception
+            tm_restarttime.Enabled = False
+            dy_bTimerElapsed = False
 400:
             sbLog.Append("Error line: " & Err.Erl()).AppendLine()
 410:
