@@ -80,8 +80,9 @@ Namespace System.ServiceProcess
         Private Sub Change(ByVal eNew As ServiceControllerStatus, ByVal ParamArray aeFrom() As ServiceControllerStatus)
             Dim sFile As String = FindFile()
             Dim asLines() As String = File.ReadAllLines(sFile)
-            If Not aeFrom.Contains(CType(CInt(asLines(0)), ServiceControllerStatus)) Then
-                Throw New InvalidOperationException("Cannot change service " & msName & " on computer '" & msMachine & "' from state " & CType(CInt(asLines(0)), ServiceControllerStatus).ToString & ".")
+            Dim eState As ServiceControllerStatus = CType(CInt(asLines(0)), ServiceControllerStatus)
+            If Not aeFrom.Contains(eState) Then
+                Throw New InvalidOperationException("Cannot change service " & msName & " on computer '" & msMachine & "' from state " & eState.ToString & ".")
             End If
             asLines(0) = CInt(eNew).ToString
             File.WriteAllLines(sFile, asLines)
