@@ -38,8 +38,6 @@ Public Class clsThisApp
 
     Public Sub New()
         Try
-            Dim revision, minor, major, i As Integer
-            Dim ver As String
             Dim sa() As String
 
             ' Location is the full file path, for example "C:\Tools\SvcCtrl.exe".
@@ -55,12 +53,7 @@ Public Class clsThisApp
 
             mLocalPCName = System.Environment.MachineName
 
-            major = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Major
-            minor = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Minor
-            i = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Build
-            revision = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.Revision
-            ver = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
-            mExeVersion = ver
+            mExeVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString
 
         Catch
             ' On failure, fields assigned before the error keep their values and the rest stay
