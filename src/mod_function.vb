@@ -21,7 +21,7 @@ Module mod_function
     Public gl_sServiceName As String = "AdvancedReportSVC"
     Public gl_sServiceDescription As String = "Welbetor AdvancedReport Service Program"
     Public gl_bPasswordLock As String = False
-    Public gl_iEventlogRate As Integer = 9
+    Public gl_iEventlogRate As Integer = cls_LogEvents.EventPriority.Events9All
 
     Public Function OpenDocument(ByVal DocumentFile As String, Optional ByVal ProgramFile As String = "") As Boolean
         Try
@@ -123,7 +123,7 @@ Ende:
             iErrNo = 100
             ' Ends with a backslash, so file names can be appended directly. For example,
             ' "C:\ProgramData" and "Prog" give "C:\ProgramData\Prog\".
-            gl_sPathAllUserApplication = gl_sPathAllUserApplication.ToString & "\" & gl_sPrgName & "\"
+            gl_sPathAllUserApplication = gl_sPathAllUserApplication & "\" & gl_sPrgName & "\"
 
             iErrNo = 140
 
@@ -189,9 +189,8 @@ Ende:
             ' When ConnError is set, the result is "<host> not available" and no state is queried.
             If oServCollection.ConnError = False Then
                 iErrNo = 180
-                Dim s As String = sServiceName
                 iErrNo = 190
-                iWER = oServCollection.GetServiceState(s)
+                iWER = oServCollection.GetServiceState(sServiceName)
                 iErrNo = 200
                 ' A negative state code yields the fixed unknown-status text instead of calling
                 ' GetStateText.
@@ -235,7 +234,6 @@ Ende:
 
     Friend Function ProcessCommandArgs(ByVal cmdArgs() As String) As Boolean
         Dim iErrNo As Integer = 10
-        Dim bValueReturn As Boolean
 
         iErrNo = 20
         If IsNothing(cmdArgs) = True Then iErrNo = 30 : Return False
