@@ -62,10 +62,6 @@ Namespace System.ServiceProcess
             Change(ServiceControllerStatus.Running, ServiceControllerStatus.Paused)
         End Sub
 
-        Public Shared Function GetServices() As ServiceController()
-            Return GetServices(".")
-        End Function
-
         Public Shared Function GetServices(ByVal machineName As String) As ServiceController()
             If String.IsNullOrEmpty(machineName) Then Throw New ArgumentException("Invalid machine name.", "machineName")
             Dim sFolder As String = MachineFolder(machineName)
